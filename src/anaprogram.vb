@@ -1,0 +1,14 @@
+''' <summary>
+''' The start: loads the mail settings, starts the backup timer and runs the message loop that
+''' yedekclas.LisansStartStop(False) ends.
+''' </summary>
+Public Module anaprogram
+    Public yedekleme As yedekclas
+
+    Public Sub Main()
+        yedekleme = New yedekclas
+        yedekleme.mailoku()
+        yedekleme.basla()
+        Application.Run()
+    End Sub
+End Module

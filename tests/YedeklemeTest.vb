@@ -1,0 +1,25 @@
+Imports System.IO
+Imports Ionic.Zip
+Imports Xunit
+
+Public Class YedeklemeTest
+    <Fact>
+    Public Sub BaslangicIsiDosyaVeKlasoruYerelKlasoreArsivler()
+        Dim kok As String = Kur()
+        Dim kaynak As String = Klasor(kok, "veri")
+        File.WriteAllText(Path.Combine(kaynak, "a.txt"), "a")
+        Ekle("dosya", "yref=1", "tur=2", "yol=" & kaynak)
+        Dim tek As String = DosyaEkle(kok, "tek.txt")
+        Dim hedef As String = Klasor(kok, "hedef")
+        Genel(kok)
+        Yedek("localon=1", "local=" & hedef)
+        Calistir()
+        Using zip As ZipFile = ZipFile.Read(Arsiv(hedef))
+            Assert.True(zip.ContainsEntry("veri/a.txt"))
+            Assert.True(zip.ContainsEntry(tek.TrimStart("/"c)))
+        End Using
+        Assert.Contains("ack (", Log())
+        Assert.Contains("Yedeklemesi Tamamlandı", Log())
+        Assert.Empty(Directory.GetFiles(Path.Combine(kok, "tmp")))
+    End Sub
+End Class
