@@ -789,7 +789,7 @@ notlisted:
             ' FileMode.Create overwrites an archive of the same name, that is, the same job in the
             ' same minute.
             agsw = New FileStream(zip, FileMode.Create)
-            flen = agsr.Length - 1
+            flen = agsr.Length
 
             Do While agsr.Position < flen
                 count = agsr.Read(buffer, 0, 1024)
@@ -1942,7 +1942,7 @@ notlisted:
         Ftp1.Close()
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Ftp1.TransferType = EnterpriseDT.Net.Ftp.FTPTransferType.BINARY
-        Ftp1.ServerAddress = "203.0.113.10"
+        Ftp1.ServerAddress = degiskenler.rstftpserver
         Ftp1.ServerPort = degiskenler.rstport
         Ftp1.UserName = degiskenler.rstftpuser
         Ftp1.Password = degiskenler.rstftppas

@@ -90,6 +90,31 @@ Public Module Ortam
         Return dosya
     End Function
 
+    ''' <summary>A settings value encrypted with the README's openssl command.</summary>
+    Public Function Sifrele(ByVal deger As String) As String
+        Dim bilgi As New ProcessStartInfo("openssl", "enc -aes-256-cbc -pbkdf2 -pass pass:BRAROFEN_SETTINGS_KEY -a -A") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Using openssl As Process = Process.Start(bilgi)
+            openssl.StandardInput.Write(deger)
+            openssl.StandardInput.Close()
+            Return openssl.StandardOutput.ReadToEnd()
+        End Using
+    End Function
+
+    ''' <summary>Writes an INI file beside the program from "key=value" pairs, each value encrypted.</summary>
+    Public Sub IniYaz(ByVal dosya As String, ByVal bolum As String, ByVal ParamArray alanlar() As String)
+        File.WriteAllLines(ProgramDosyasi(dosya), {"[" & bolum & "]"}.Concat(alanlar.Select(Function(a) a.Substring(0, a.IndexOf("=") + 1) & Sifrele(a.Substring(a.IndexOf("=") + 1)))))
+    End Sub
+
+    ''' <summary>Debian's pyftpdlib serving kok/ftp to user "kul", password "sifre".</summary>
+    Public Function FtpSunucusu(ByVal kok As String) As Sunucu
+        Return New Sunucu("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p {0} -w -d """ & Klasor(kok, "ftp") & """ -u kul -P sifre")
+    End Function
+
+    ''' <summary>The server FTP settings (SolretorScon.solretor) pointing at the test's FTP server.</summary>
+    Public Sub SunucuFtpAyari(ByVal ftp As Sunucu)
+        IniYaz("SolretorScon.solretor", "SolretorServer", "server=127.0.0.1", "port=" & ftp.Port, "altkls=sunucu", "user=kul", "pass=sifre")
+    End Sub
+
     Public Function Log() As String
         Return File.ReadAllText(ProgramDosyasi("logservis.txt"))
     End Function
