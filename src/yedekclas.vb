@@ -1817,12 +1817,12 @@ notlisted:
                         message2.To.Add(listem(i))
                     Next
 
-                    message2.From = New System.Net.Mail.MailAddress(rstmgonmail)
+                    message2.From = New System.Net.Mail.MailAddress(mgonmail)
                     message2.Body = logtext
-                    Dim smtp2 As New System.Net.Mail.SmtpClient(rstmsmtp)
-                    smtp2.EnableSsl = CBool(rstmssl)
-                    smtp2.Credentials = New System.Net.NetworkCredential(rstmuser, rstmpas)
-                    smtp2.Port = CType(rstmport, Integer)
+                    Dim smtp2 As New System.Net.Mail.SmtpClient(msmtp)
+                    smtp2.EnableSsl = CBool(mssl)
+                    smtp2.Credentials = New System.Net.NetworkCredential(muser, mpas)
+                    smtp2.Port = CType(mport, Integer)
                     smtp2.Send(message2)
                     logyaz("Log Maili Gönderildi")
                 End If
@@ -1848,12 +1848,12 @@ notlisted:
                         For i As Integer = 0 To listem.Count - 1
                             message2.To.Add(listem(i))
                         Next
-                        message2.From = New System.Net.Mail.MailAddress(rstmgonmail)
+                        message2.From = New System.Net.Mail.MailAddress(mgonmail)
                         message2.Body = logtext
-                        Dim smtp2 As New System.Net.Mail.SmtpClient(rstmsmtp)
-                        smtp2.EnableSsl = CBool(rstmssl)
-                        smtp2.Credentials = New System.Net.NetworkCredential(rstmuser, rstmpas)
-                        smtp2.Port = CType(rstmport, Integer)
+                        Dim smtp2 As New System.Net.Mail.SmtpClient(msmtp)
+                        smtp2.EnableSsl = CBool(mssl)
+                        smtp2.Credentials = New System.Net.NetworkCredential(muser, mpas)
+                        smtp2.Port = CType(mport, Integer)
                         smtp2.Send(message2)
                         logyaz("Log Maili Gönderildi")
                     End If

@@ -20,6 +20,7 @@ Public Module Ortam
         degiskenler.programsimdiacildi = True
         degiskenler.hataolustubilgisi = 0
         degiskenler.bilgisayarikapatabilir = False
+        degiskenler.sonyedeksaati = 0
         Dim kok As String = Path.Combine(Path.GetTempPath(), "brarofen-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(kok, "tmp"))
         Return kok
@@ -74,9 +75,10 @@ Public Module Ortam
         Return yol
     End Function
 
-    ''' <summary>One timer step of the program: dataayarla, yedeklemeyukle, yedeklemeyap.</summary>
+    ''' <summary>The program's start (mailoku) and one timer step: dataayarla, yedeklemeyukle, yedeklemeyap.</summary>
     Public Function Calistir() As yedekclas
         Dim yedekleme As New yedekclas
+        yedekleme.mailoku()
         yedekleme.dataayarla()
         yedekleme.yedeklemeyukle()
         yedekleme.yedeklemeyap()
