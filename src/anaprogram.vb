@@ -3,10 +3,8 @@
 ''' yedekclas.LisansStartStop(False) ends.
 ''' </summary>
 Public Module anaprogram
-    Public yedekleme As yedekclas
-
     Public Sub Main()
-        yedekleme = New yedekclas
+        Dim yedekleme As New yedekclas
         yedekleme.mailoku()
         yedekleme.basla()
         Application.Run()

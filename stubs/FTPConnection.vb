@@ -1,15 +1,12 @@
 ' Stand-in for edtFTPnet's EnterpriseDT.Net.Ftp (not served by NuGet): only the members that
 ' yedekclas calls, handing the work on to FluentFTP. Remote paths written with "\" are sent with "/".
-Imports FluentFTP
 
 Namespace EnterpriseDT.Net.Ftp
     Public Enum FTPConnectMode
-        ACTIVE
         PASV
     End Enum
 
     Public Enum FTPTransferType
-        ASCII
         BINARY
     End Enum
 
@@ -24,8 +21,9 @@ Namespace EnterpriseDT.Net.Ftp
         Public Property UserName As String
         Public Property Password As String
         Public Property ServerDirectory As String
-        Public Property ConnectMode As FTPConnectMode = FTPConnectMode.PASV
-        Public Property TransferType As FTPTransferType = FTPTransferType.BINARY
+        ''' <summary>Always passive, binary: the only modes the program uses.</summary>
+        Public Property ConnectMode As FTPConnectMode
+        Public Property TransferType As FTPTransferType
         Public ReadOnly Property TransferCompleteMessages As New List(Of String)
 
         Public ReadOnly Property IsConnected As Boolean
@@ -38,8 +36,8 @@ Namespace EnterpriseDT.Net.Ftp
         Public Sub Connect()
             Close()
             istemci = New FtpClient(ServerAddress, UserName, Password, ServerPort)
-            istemci.Config.DataConnectionType = If(ConnectMode = FTPConnectMode.PASV, FtpDataConnectionType.PASV, FtpDataConnectionType.PORT)
-            istemci.Config.UploadDataType = If(TransferType = FTPTransferType.BINARY, FtpDataType.Binary, FtpDataType.ASCII)
+            istemci.Config.DataConnectionType = FtpDataConnectionType.PASV
+            istemci.Config.UploadDataType = FtpDataType.Binary
             istemci.Connect()
             If Not String.IsNullOrEmpty(ServerDirectory) Then
                 istemci.SetWorkingDirectory(yol(ServerDirectory))

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports Ionic.Zip
-Imports Xunit
-
 ''' <summary>Deliveries of the archive and pruning of old archives, with adet = 7.</summary>
 Public Class GonderimTest
     Private ReadOnly kok As String = Kur()

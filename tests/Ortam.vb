@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Windows.Forms
-Imports Mono.Data.Sqlite
-Imports Xunit
-
 ''' <summary>
 ''' What every test sets up: a fresh data.dbs beside the program, a work folder, and one run of
 ''' the program's timer step.

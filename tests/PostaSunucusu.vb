@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
-
 ''' <summary>
 ''' A local SMTP server of the tests on 127.0.0.1: it takes every message and keeps its envelope
 ''' and data as text.

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports Xunit
-
 ''' <summary>The run's log mailed, the stops that mail, and the shutdown after the day's last job.</summary>
 Public Class PostaTest
     Private ReadOnly kok As String = Kur()
@@ -20,6 +17,12 @@ Public Class PostaTest
         Dim bos As Integer = tek.IndexOf(vbLf & vbLf)
         Return tek.Substring(0, bos) & vbLf & Text.Encoding.UTF8.GetString(Convert.FromBase64String(tek.Substring(bos).Replace(vbLf, "")))
     End Function
+
+    ''' <summary>The run stopped with this log line and mailed it.</summary>
+    Private Sub DurduVePostaladi(ByVal satir As String)
+        Assert.Contains(satir, Log())
+        Assert.Contains(satir, Mesaj())
+    End Sub
 
     <Fact>
     Public Sub HerCalismadaLogPostalanirKontrolLoguSaklanir()
@@ -47,8 +50,7 @@ Public Class PostaTest
         Sql("update genel set gecdizin = @p0", Path.Combine(kok, "yok"))
         degiskenler.programsimdiacildi = True
         Calistir()
-        Assert.Contains("Geçici Yedek Konumu Klasörü Bulunamadı.", Mesaj())
-        Assert.Contains("Geçici Yedek Konumu Klasörü Bulunamadı.", Log())
+        DurduVePostaladi("Geçici Yedek Konumu Klasörü Bulunamadı.")
         Assert.Single(Directory.GetFiles(Path.Combine(kok, "hedef")))
     End Sub
 
@@ -58,8 +60,7 @@ Public Class PostaTest
         Genel(kok, "winstart=0")
         Yedek("localon=1", "local=" & Klasor(kok, "hedef"))
         Calistir()
-        Assert.Contains("Yedekleme Kapalı.", Mesaj())
-        Assert.Contains("Yedekleme Kapalı.", Log())
+        DurduVePostaladi("Yedekleme Kapalı.")
         Assert.Empty(Directory.GetFiles(Path.Combine(kok, "hedef")))
     End Sub
 

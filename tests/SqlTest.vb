@@ -1,8 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.IO
-Imports Ionic.Zip
-Imports Xunit
-
 ''' <summary>The SQL jobs against the SQL Server stand-in, with databases "stok" and "cari".</summary>
 Public Class SqlTest
     Private ReadOnly kok As String = Kur()
@@ -28,6 +23,13 @@ Public Class SqlTest
             Return okuyucu.ReadToEnd()
         End Using
     End Function
+
+    ''' <summary>The archive holds the job's file and nothing of SQL Server.</summary>
+    Private Sub YalnizDosyaArsivde(ByVal tek As String)
+        Using zip As ZipFile = ZipFile.Read(Arsiv(hedef))
+            Assert.Equal(tek.TrimStart("/"c), Assert.Single(zip.EntryFileNames))
+        End Using
+    End Sub
 
     <Fact>
     Public Sub BakYedegiHerVeritabaniniArsiveKoyar()
@@ -80,9 +82,7 @@ Public Class SqlTest
         End Using
         Assert.Contains(" Servisi Durdurulamadı.", Log())
         Assert.Contains("Spooler Servisi Durdurulamadı.", Log())
-        Using zip As ZipFile = ZipFile.Read(Arsiv(hedef))
-            Assert.Equal(tek.TrimStart("/"c), Assert.Single(zip.EntryFileNames))
-        End Using
+        YalnizDosyaArsivde(tek)
     End Sub
 
     <Fact>
@@ -94,8 +94,6 @@ Public Class SqlTest
         End Using
         Assert.Contains(".BAK Dosya Yedeklemesi İçin Server Bağlantısında Hata Oluştu", Log())
         Assert.Equal(1, degiskenler.hataolustubilgisi)
-        Using zip As ZipFile = ZipFile.Read(Arsiv(hedef))
-            Assert.Equal(tek.TrimStart("/"c), Assert.Single(zip.EntryFileNames))
-        End Using
+        YalnizDosyaArsivde(tek)
     End Sub
 End Class

@@ -1,7 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
-
 ''' <summary>A server process of a test on a free port of 127.0.0.1, ended on Dispose.</summary>
 Public Class Sunucu
     Implements IDisposable

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports Ionic.Zip
-Imports Xunit
-
 Public Class YedeklemeTest
     <Fact>
     Public Sub BaslangicIsiDosyaVeKlasoruYerelKlasoreArsivler()

@@ -1,12 +1,6 @@
 ' Stand-in for SQL Server, which can't be had here: a small TDS 7.4 server for the statements that
 ' BRAROFEN sends, nothing more. Each <name>.mdf in the data folder is a database, ONLINE at start.
 ' Usage: mono sqlserver.exe PORT USER PASSWORD DATAFOLDER   (listens on 127.0.0.1 only)
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Text
-Imports System.Text.RegularExpressions
-Imports System.Threading
 
 Module SqlServer
     Private kullanici As String
