@@ -51,6 +51,16 @@ Public Class GonderimTest
     End Sub
 
     <Fact>
+    Public Sub HesapliAgKopyasiWindowsDisindaYapilamazCalismaSurer()
+        Dim hedef As String = Klasor(kok, "hedef")
+        Yedek("agon=1", "sifagon=1", "paypc=sunucu", "paykls=yedek", "payuser=kul", "paypas=sifre", "localon=1", "local=" & hedef)
+        Calistir()
+        Assert.True(ZipFile.IsZipFile(Arsiv(hedef)))
+        Assert.DoesNotContain("Ağ Paylaşım Klasörü Kopyalama Tamamlandı", Log())
+        Assert.Empty(Directory.GetFiles(Path.Combine(kok, "tmp")))
+    End Sub
+
+    <Fact>
     Public Sub FtpyeGonderirEskileriSilerSunucuFtpyeLisanssizGondermez()
         Using ftp As Sunucu = FtpSunucusu(kok)
             Dim uzak As String = Eskiler(Path.Combine(kok, "ftp", "yedekler"))

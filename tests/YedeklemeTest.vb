@@ -18,4 +18,22 @@ Public Class YedeklemeTest
         Assert.Contains("Yedeklemesi Tamamlandı", Log())
         Assert.Empty(Directory.GetFiles(Path.Combine(kok, "tmp")))
     End Sub
+
+    <Fact>
+    Public Sub ProgramBaslayincaZamanlayiciBaslangicIsiniYapar()
+        Dim kok As String = Kur()
+        DosyaEkle(kok, "tek.txt")
+        Dim hedef As String = Klasor(kok, "hedef")
+        Genel(kok)
+        Yedek("localon=1", "local=" & hedef)
+        Using program As Process = Process.Start(New ProcessStartInfo("mono", "BRAROFEN.exe") With {.UseShellExecute = False})
+            For i As Integer = 1 To 300
+                If File.Exists(ProgramDosyasi("logservis.txt")) AndAlso Log().Contains("Lokal Gönderme Tamamlandı") Then Exit For
+                Thread.Sleep(100)
+            Next
+            program.Kill()
+        End Using
+        Assert.True(ZipFile.IsZipFile(Arsiv(hedef)))
+        Assert.Contains("Yedekleme Servisi Çalıştı.", Log())
+    End Sub
 End Class
