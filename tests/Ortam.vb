@@ -63,10 +63,10 @@ Public Module Ortam
     End Sub
 
     ''' <summary>Adds a file (tur 1) to job 1 and returns its path.</summary>
-    Public Function DosyaEkle(ByVal klasor As String, ByVal ad As String, Optional ByVal tur As String = "1") As String
+    Public Function DosyaEkle(ByVal klasor As String, ByVal ad As String) As String
         Dim yol As String = Path.Combine(klasor, ad)
         File.WriteAllText(yol, ad)
-        Ekle("dosya", "yref=1", "tur=" & tur, "yol=" & yol)
+        Ekle("dosya", "yref=1", "tur=1", "yol=" & yol)
         Return yol
     End Function
 
