@@ -34,7 +34,7 @@ Namespace EnterpriseDT.Net.Ftp
 
         ''' <summary>Logs in and changes into ServerDirectory when it is set; throws on failure.</summary>
         Public Sub Connect()
-            Close()
+            If istemci IsNot Nothing Then istemci.Dispose()
             istemci = New FtpClient(ServerAddress, UserName, Password, ServerPort)
             istemci.Config.DataConnectionType = FtpDataConnectionType.PASV
             istemci.Config.UploadDataType = FtpDataType.Binary
@@ -44,7 +44,9 @@ Namespace EnterpriseDT.Net.Ftp
             End If
         End Sub
 
+        ''' <summary>Ends the connection and forgets ServerDirectory, so the next one starts in the login folder.</summary>
         Public Sub Close()
+            ServerDirectory = Nothing
             If istemci IsNot Nothing Then
                 istemci.Dispose()
                 istemci = Nothing

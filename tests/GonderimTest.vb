@@ -91,10 +91,8 @@ Public Class GonderimTest
     Public Sub LogDosyasiniSunucuFtpyeGonderir()
         Using ftp As Sunucu = FtpSunucusu(kok)
             SunucuFtpAyari(ftp)
-            Dim yedekleme As New yedekclas
-            yedekleme.dataayarla()
-            yedekleme.yedeklemeyukle()
-            logyaz("Yedekleme Servisi Çalıştı.")
+            Yedek("ftpon=1", "ftpserver=127.0.0.1", "port=" & ftp.Port, "ftpaltkls=yedekler", "ftpuser=kul", "ftppas=sifre")
+            Dim yedekleme As yedekclas = Calistir()
             yedekleme.Logdosyagonder()
             Assert.Equal(Log(), File.ReadAllText(Path.Combine(kok, "ftp", "sunucu", "YedeklemeLog", ".txt")))
         End Using
