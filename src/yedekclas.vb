@@ -516,6 +516,7 @@ notlisted:
                     zipyedek.Dispose()
                     logyaz(yedekdata.Rows(rws)("ack") & " (" & tarihtext & ") " & "Yedeklemesi Tamamlandı.")
                 Catch ex As Exception
+                    degiskenler.hataolustubilgisi = 1
                     logyaz(ex.Message)
                     webservislog(ex.Message)
                 End Try
@@ -804,6 +805,14 @@ notlisted:
             degiskenler.hataolustubilgisi = 1
             logyaz("Lokal Gönderme Hatası :" & Trim(Err.Description))
             webservislog("Lokal Gönderme Hatası :" & Trim(Err.Description))
+            Try
+                agsr.Close()
+            Catch
+            End Try
+            Try
+                agsw.Close()
+            Catch
+            End Try
         End Try
     End Sub
     Public Sub aggonder(ByVal sifagon As Integer, ByVal temp As String, ByVal zip As String, ByVal ag As String, ByVal paypc As String, ByVal paykls As String, ByVal payuser As String, ByVal paypas As String)
@@ -863,16 +872,18 @@ notlisted:
                 End If
 
             Catch ex As Exception
-                ' get error code
-                Dim ErrorCode As Integer = Marshal.GetLastWin32Error()
-                logyaz(ErrorCode.ToString)
-                webservislog(ErrorCode.ToString)
+                degiskenler.hataolustubilgisi = 1
+                logyaz(paypc & " Paylaşım Klasörü Bağlantı Hatası : " & Trim(Err.Description))
+                webservislog(paypc & " Paylaşım Klasörü Bağlantı Hatası : " & Trim(Err.Description))
             Finally
                 ' Stop impersonating the user.
                 If impersonatedUser IsNot Nothing Then
                     ' Undo runs in Finally, so the thread never keeps the share identity after a
                     ' failed copy.
                     impersonatedUser.Undo()
+                End If
+                If token <> IntPtr.Zero Then
+                    CloseHandle(token)
                 End If
             End Try
         End If
@@ -896,11 +907,11 @@ notlisted:
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Ftp1.TransferType = EnterpriseDT.Net.Ftp.FTPTransferType.BINARY
         Ftp1.ServerAddress = ftpserver
-        Ftp1.ServerPort = port
         Ftp1.UserName = ftpuser
         Ftp1.Password = ftppas
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Try
+            Ftp1.ServerPort = port
             Ftp1.Connect()
             logyaz("Ftp Bağlandı")
         Catch
@@ -912,11 +923,12 @@ notlisted:
         Ftp1.TransferCompleteMessages.Clear()
         Ftp1.TransferCompleteMessages.Add("tamam")
 
-        Dim dosyayol As New System.IO.FileInfo(temp)
-        flen = dosyayol.Length
         If Ftp1.IsConnected Then
 
             Try
+                ' A missing temp archive throws here and counts as a failed upload.
+                Dim dosyayol As New System.IO.FileInfo(temp)
+                flen = dosyayol.Length
                 Try
                     ' A create error is ignored because the folder usually exists already.
                     Ftp1.CreateDirectory("\" & ftpaltkls)
@@ -967,11 +979,11 @@ notlisted:
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Ftp1.TransferType = EnterpriseDT.Net.Ftp.FTPTransferType.BINARY
         Ftp1.ServerAddress = degiskenler.rstftpserver
-        Ftp1.ServerPort = degiskenler.rstport
         Ftp1.UserName = degiskenler.rstftpuser
         Ftp1.Password = degiskenler.rstftppas
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Try
+            Ftp1.ServerPort = degiskenler.rstport
             Ftp1.Connect()
             logyaz("SOLRETOR Server Bağlandı")
         Catch
@@ -983,11 +995,12 @@ notlisted:
         Ftp1.TransferCompleteMessages.Clear()
         Ftp1.TransferCompleteMessages.Add("tamam")
 
-        Dim dosyayol As New System.IO.FileInfo(temp)
-        flen = dosyayol.Length
         If Ftp1.IsConnected Then
 
             Try
+                ' A missing temp archive throws here and counts as a failed upload.
+                Dim dosyayol As New System.IO.FileInfo(temp)
+                flen = dosyayol.Length
                 Try
                     ' Each installation gets its own folder, yedekicinvergino, under rstftpaltkls.
                     Ftp1.CreateDirectory("\" & degiskenler.rstftpaltkls & "\" & degiskenler.yedekicinvergino)
@@ -1163,14 +1176,15 @@ notlisted:
                 End If
 
             Catch ex As Exception
-                ' get error code
-                Dim ErrorCode As Integer = Marshal.GetLastWin32Error()
-                logyaz(ErrorCode.ToString)
-                webservislog(ErrorCode.ToString)
+                logyaz(adet & " Günden Eski Ağ Yedek Dosyaları Silinirken Hata Oluştu " & Err.Description)
+                webservislog(adet & " Günden Eski Ağ Yedek Dosyaları Silinirken Hata Oluştu " & Err.Description)
             Finally
                 ' Stop impersonating the user.
                 If impersonatedUser IsNot Nothing Then
                     impersonatedUser.Undo()
+                End If
+                If token <> IntPtr.Zero Then
+                    CloseHandle(token)
                 End If
             End Try
         End If
@@ -1189,7 +1203,6 @@ notlisted:
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Ftp1.TransferType = EnterpriseDT.Net.Ftp.FTPTransferType.BINARY
         Ftp1.ServerAddress = ftpserver
-        Ftp1.ServerPort = port
         Ftp1.UserName = ftpuser
         Ftp1.Password = ftppas
         ' ServerDirectory is set before Connect, so the listing and the bare-name deletes below
@@ -1197,6 +1210,7 @@ notlisted:
         Ftp1.ServerDirectory = ftpaltkls
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Try
+            Ftp1.ServerPort = port
             Ftp1.Connect()
             logyaz("Ftp Bağlandı")
         Catch
@@ -1280,13 +1294,13 @@ notlisted:
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Ftp1.TransferType = EnterpriseDT.Net.Ftp.FTPTransferType.BINARY
         Ftp1.ServerAddress = degiskenler.rstftpserver
-        Ftp1.ServerPort = degiskenler.rstport
         Ftp1.UserName = degiskenler.rstftpuser
         Ftp1.Password = degiskenler.rstftppas
         ' The listing is limited to this installation's folder, so only its archives are pruned.
         Ftp1.ServerDirectory = degiskenler.rstftpaltkls & "\" & degiskenler.yedekicinvergino
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Try
+            Ftp1.ServerPort = degiskenler.rstport
             Ftp1.Connect()
             logyaz("Solretor Server Bağlandı")
         Catch

@@ -74,6 +74,18 @@ Public Class GonderimTest
     End Sub
 
     <Fact>
+    Public Sub FtpPortuBosVeyaArsivYoksaGonderimHataylaBiterCalismaKilitlenmez()
+        Using ftp As Sunucu = FtpSunucusu(kok)
+            Yedek("ftpon=1", "ftpserver=127.0.0.1", "port=", "ftpaltkls=yedekler", "ftpuser=kul", "ftppas=sifre")
+            Dim yedekleme As yedekclas = Calistir()
+            Assert.False(yedekleme.yedeklemecalisiyormu)
+            Assert.Contains("Ftp Bağlantısı Yapılamadı", Log())
+            yedekleme.ftpgonder(Path.Combine(kok, "yok.rtmp"), "yok.zip", "127.0.0.1", ftp.Port, "yedekler", "kul", "sifre")
+            Assert.Contains("Ftp Gönderme Başarısız", Log())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SifreliArsivZipxOlurOpensslIleAcilir()
         Dim hedef As String = Klasor(kok, "hedef")
         Sql("update genel set dsifrele = '1'")
