@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class dosyasifrele
     ''' <summary>Encrypts the file in place with the passphrase anahtar.</summary>
-    Public Sub g(ByVal dosya As String, ByVal anahtar As String)
+    Public Sub sifrele(ByVal dosya As String, ByVal anahtar As String)
         Dim baslik(15) As Byte
         System.Text.Encoding.ASCII.GetBytes("Salted__").CopyTo(baslik, 0)
         Using rng As New System.Security.Cryptography.RNGCryptoServiceProvider

@@ -546,7 +546,7 @@ notlisted:
                 ' The temp file is encrypted in place. The .zipx extension is also matched by the
                 ' cleanup methods.
                 If yedeksifrele = "1" Then
-                    dosyasifreleme.g(degiskenler.gecicidizin & "\SolretorYedek" & yedekdata.Rows(rws)("id") & ".rtmp", "BACKUP_ENCRYPTION_KEY")
+                    dosyasifreleme.sifrele(degiskenler.gecicidizin & "\SolretorYedek" & yedekdata.Rows(rws)("id") & ".rtmp", "BACKUP_ENCRYPTION_KEY")
                     logyaz("Yedek Dosyası Şifrelendi")
                     gonderidox = yedekdata.Rows(rws)("ack") & " #" & tarihtext & "#.zipx"
                 End If
