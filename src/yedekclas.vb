@@ -91,7 +91,7 @@ Public Class yedekclas
     Dim lisansdosyaalbool As Boolean = False
     Dim lisansdosyaokubool As Boolean = False
     Dim lisansalmadakika As Integer = 0
-    Dim yedeklerigondercalsiyormu As Boolean = False
+    Dim yedeklerigondercalisiyormu As Boolean = False
     Dim mailgondercalisiyormu As Boolean = False
 
     ''' <summary>
@@ -300,7 +300,7 @@ Public Class yedekclas
         Dim tarihtext As String = Format(Now.Day, "00") & "-" & Format(Now.Month, "00") & "-" & Now.Year & " " & Format(Now.Hour, "00") & "-" & Format(Now.Minute, "00")
         Dim sqlzipdatabaselist As New List(Of String)
         Dim gonderidostayridr As DataRow
-        Dim saatint As Date
+        Dim saat As Date
         Dim islemsaati As Integer = 0
         ' HHmm without a separator: 09:05 gives "0905", compared with a job's time as the number
         ' 905.
@@ -317,8 +317,8 @@ Public Class yedekclas
                     Continue For
                 End If
                 Try
-                    saatint = CType(yedekdata.Rows(rws)("saat"), Date)
-                    islemsaati = Format(saatint.Hour, "00") & Format(saatint.Minute, "00")
+                    saat = CType(yedekdata.Rows(rws)("saat"), Date)
+                    islemsaati = Format(saat.Hour, "00") & Format(saat.Minute, "00")
                 Catch ex As Exception
                     logyaz(Err.Description)
                     webservislog(Err.Description)
@@ -596,7 +596,7 @@ notlisted:
         ' produced.
         If yedekgonderdata.Rows.Count > 0 Then
             yedeklerigonder()
-            While yedeklerigondercalsiyormu
+            While yedeklerigondercalisiyormu
                 Application.DoEvents()
             End While
             mailgonder()
@@ -714,7 +714,7 @@ notlisted:
     ''' cleanup clears before returning.
     ''' </summary>
     Public Sub yedeklerigonder()
-        yedeklerigondercalsiyormu = True
+        yedeklerigondercalisiyormu = True
         For rws As Integer = 0 To yedekgonderdata.Rows.Count - 1
             If yedekgonderdata.Rows(rws)("localon") = "1" Then
                 If yedekgonderdata.Rows(rws)("local").ToString <> "" Then
@@ -768,7 +768,7 @@ notlisted:
                 End While
             End If
         Next
-        yedeklerigondercalsiyormu = False
+        yedeklerigondercalisiyormu = False
     End Sub
     Public Sub localgonder(ByVal temp As String, ByVal zip As String)
 
@@ -1729,18 +1729,18 @@ notlisted:
                     webservislog("Sql Servis Adı Sql Bağlantısı Yapılamadı.")
                     dosyayedeklemesqlserverdurdur = False
                 End If
-                Dim sybsername As String = ""
+                Dim sqlservisadi As String = ""
                 cmd.Connection = con
                 ' @@SERVICENAME is the instance name, MSSQLSERVER for the default instance. It is
                 ' matched against the service display name "SQL Server (name)".
                 cmd.CommandText = "SELECT @@SERVERNAME, @@SERVICENAME AS SERVISADI"
                 rs = cmd.ExecuteReader
                 While rs.Read
-                    sybsername = rs("SERVISADI").ToString
+                    sqlservisadi = rs("SERVISADI").ToString
                 End While
                 rs.Close()
                 For Each found As ServiceProcess.ServiceController In ServiceProcess.ServiceController.GetServices
-                    If "SQL Server (" & sybsername & ")" = found.DisplayName Then
+                    If "SQL Server (" & sqlservisadi & ")" = found.DisplayName Then
                         dosyaolarakyedeklemeicinsqlserverservisadi = found.ServiceName
                     End If
                 Next
@@ -1819,11 +1819,11 @@ notlisted:
                     ' Recipients are split on ";", trimmed, and blanks dropped: "a; ;b" gives two
                     ' addresses.
                     Dim alicilar() As String = dizinfull.Split(";")
-                    For Each glen As String In alicilar
-                        If Trim(glen) = "" Then
+                    For Each alici As String In alicilar
+                        If Trim(alici) = "" Then
                             Continue For
                         End If
-                        listem.Add(Trim(glen))
+                        listem.Add(Trim(alici))
                     Next
                     Dim message2 As New System.Net.Mail.MailMessage
                     message2.Subject = mkonu
@@ -1851,11 +1851,11 @@ notlisted:
                         listem.Clear()
                         dizinfull = malmail
                         Dim alicilar() As String = dizinfull.Split(";")
-                        For Each glen As String In alicilar
-                            If Trim(glen) = "" Then
+                        For Each alici As String In alicilar
+                            If Trim(alici) = "" Then
                                 Continue For
                             End If
-                            listem.Add(Trim(glen))
+                            listem.Add(Trim(alici))
                         Next
                         Dim message2 As New System.Net.Mail.MailMessage
                         message2.Subject = mkonu
@@ -1886,11 +1886,11 @@ notlisted:
                     listem.Clear()
                     dizinfull = rstmalmail
                     Dim alicilar() As String = dizinfull.Split(";")
-                    For Each glen As String In alicilar
-                        If Trim(glen) = "" Then
+                    For Each alici As String In alicilar
+                        If Trim(alici) = "" Then
                             Continue For
                         End If
-                        listem.Add(Trim(glen))
+                        listem.Add(Trim(alici))
                     Next
                     Dim message2 As New System.Net.Mail.MailMessage
                     ' The subject is prefixed with the company and serial so one inbox can tell
@@ -1919,11 +1919,11 @@ notlisted:
                         listem.Clear()
                         dizinfull = rstmalmail
                         Dim alicilar() As String = dizinfull.Split(";")
-                        For Each glen As String In alicilar
-                            If Trim(glen) = "" Then
+                        For Each alici As String In alicilar
+                            If Trim(alici) = "" Then
                                 Continue For
                             End If
-                            listem.Add(Trim(glen))
+                            listem.Add(Trim(alici))
                         Next
                         Dim message2 As New System.Net.Mail.MailMessage
                         message2.Subject = degiskenler.programfirma & " (" & degiskenler.sqlprogramserino & ") " & rstmkonu
