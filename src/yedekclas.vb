@@ -296,7 +296,6 @@ Public Class yedekclas
         ' Set first and cleared on every return. While it is True, OnTimedEvent2 starts no new
         ' run.
         yedeklemecalisiyormu = True
-        Dim saattext As String = Format(Now.Hour, "00") & ":" & Format(Now.Minute, "00")
         Dim tarihtext As String = Format(Now.Day, "00") & "-" & Format(Now.Month, "00") & "-" & Now.Year & " " & Format(Now.Hour, "00") & "-" & Format(Now.Minute, "00")
         Dim sqlzipdatabaselist As New List(Of String)
         Dim gonderidostayridr As DataRow
@@ -305,8 +304,6 @@ Public Class yedekclas
         ' HHmm without a separator: 09:05 gives "0905", compared with a job's time as the number
         ' 905.
         degiskenler.kontrolsaati = Format(Now.Hour, "00") & Format(Now.Minute, "00")
-        Dim db As Boolean
-        db = False
         logyazsifirla()
         gecicidosyalarisil(degiskenler.gecicidizin)
         yedekgonderdata.Rows.Clear()
@@ -536,7 +533,7 @@ notlisted:
                         For Each foundRow As DataRow In sqlcmbdatabaselist
                             sqlzipdatabaselist.Add(foundRow(2).ToString)
                         Next
-                        db = databaselarikapatac(1, sqlzipdatabaselist, yedekdata.Rows(rws)("sqlserver"), yedekdata.Rows(rws)("sqluser"), yedekdata.Rows(rws)("sqlpas"))
+                        databaselarikapatac(1, sqlzipdatabaselist, yedekdata.Rows(rws)("sqlserver"), yedekdata.Rows(rws)("sqluser"), yedekdata.Rows(rws)("sqlpas"))
                     End If
                     If yedekdata.Rows(rws)("dosyabackup") = "2" Then
                         dosyayedeklemesqlserverdurdur(1, yedekdata.Rows(rws)("sqlserver"), yedekdata.Rows(rws)("sqlserver"), yedekdata.Rows(rws)("sqluser"), yedekdata.Rows(rws)("sqlpas"))
@@ -816,9 +813,6 @@ notlisted:
         End Try
     End Sub
     Public Sub aggonder(ByVal sifagon As Integer, ByVal temp As String, ByVal zip As String, ByVal ag As String, ByVal paypc As String, ByVal paykls As String, ByVal payuser As String, ByVal paypas As String)
-        Dim flen As Long = 0
-        Dim buffer(1024) As Byte
-        Dim count As Integer = 0
         Dim token As IntPtr = IntPtr.Zero
         Try
             agsr.Close()
@@ -848,10 +842,7 @@ notlisted:
             agsw.Close()
         Catch
         End Try
-        count = 0
-        flen = 0
         If sifagon = "1" Then
-            Dim wid As WindowsIdentity = WindowsIdentity.GetCurrent()
             Dim newId As WindowsIdentity = Nothing
             Dim impersonatedUser As WindowsImpersonationContext = Nothing
             Try
@@ -1026,7 +1017,6 @@ notlisted:
     Public Sub localyedekleriadedegoresil(ByVal adet As Integer, ByVal dosyakonumu As String)
         localyedekleriadedegoresilRun = True
         Dim tarih As String = ""
-        Dim fstr As String = ""
         Dim ftarihnum As Integer = 0
         ' Concatenating "-" builds the negative offset, so adet 7 becomes "-7" and then -7.
         Dim fadet = CType("-" & adet, Integer)
@@ -1083,7 +1073,6 @@ notlisted:
     Public Sub yedekleriadedegoresilAg(ByVal sifagon As Integer, ByVal adet As Integer, ByVal dosyakonumu As String, ByVal paypc As String, ByVal paykls As String, ByVal payuser As String, ByVal paypas As String)
         yedekleriadedegoresilAgRun = True
         Dim tarih As String = ""
-        Dim fstr As String = ""
         Dim ftarihnum As Integer = 0
         Dim fadet = CType("-" & adet, Integer)
         Dim eskizaman As Date = DateAdd(DateInterval.Day, fadet, Now)
@@ -1136,7 +1125,6 @@ notlisted:
         End If
 
         If sifagon = "1" Then
-            Dim wid As WindowsIdentity = WindowsIdentity.GetCurrent()
             Dim newId As WindowsIdentity = Nothing
             Dim impersonatedUser As WindowsImpersonationContext = Nothing
             Try
@@ -1193,7 +1181,6 @@ notlisted:
     Public Sub yedekleriadedegoresilFtp(ByVal adet As Integer, ByVal ftpserver As String, ByVal port As String, ByVal ftpaltkls As String, ByVal ftpuser As String, ByVal ftppas As String)
         yedekleriadedegoresilFtpRun = True
         Dim tarih As String = ""
-        Dim fstr As String = ""
         Dim ftarihnum As Integer = 0
         Dim fadet = CType("-" & adet, Integer)
         Dim eskizaman As Date = DateAdd(DateInterval.Day, fadet, Now)
@@ -1284,7 +1271,6 @@ notlisted:
             Return
         End If
         Dim tarih As String = ""
-        Dim fstr As String = ""
         Dim ftarihnum As Integer = 0
         Dim fadet = CType("-" & adet, Integer)
         Dim eskizaman As Date = DateAdd(DateInterval.Day, fadet, Now)
@@ -1612,8 +1598,7 @@ notlisted:
         Dim onlinebool As Boolean = False
         Dim onlinetext As String = ""
 
-        Dim baglan As Boolean = SqlBaglanti(Sqlserver, SqlKullanıcı, SqlSifre)
-        If baglan = False Then
+        If SqlBaglanti(Sqlserver, SqlKullanıcı, SqlSifre) = False Then
             Return False
         End If
 
@@ -1695,7 +1680,6 @@ notlisted:
         If con.State = ConnectionState.Open Then
             con.Close()
         End If
-        Dim sql As String = ""
         Try
             con.ConnectionString = "Server=" & Sqlserver & ";User ID=" & SqlKullanıcı & ";Password=" & SqlSifre
             con.Open()
@@ -1723,8 +1707,7 @@ notlisted:
         Dim service1 As New ServiceProcess.ServiceController
         Try
             If tip = 0 Then
-                Dim baglan As Boolean = SqlBaglanti(Sqlserver, SqlKullanıcı, SqlSifre)
-                If baglan = False Then
+                If SqlBaglanti(Sqlserver, SqlKullanıcı, SqlSifre) = False Then
                     logyaz("Sql Servis Adı Sql Bağlantısı Yapılamadı.")
                     webservislog("Sql Servis Adı Sql Bağlantısı Yapılamadı.")
                     dosyayedeklemesqlserverdurdur = False
@@ -1794,8 +1777,6 @@ notlisted:
     ''' </summary>
     Public Sub mailgonder()
         mailgondercalisiyormu = True
-        Dim dizinfull As String = ""
-        Dim sablontext As String = ""
         Dim listem As New List(Of String)
         Dim logtext As String
         Try
@@ -1807,18 +1788,14 @@ notlisted:
             mailgondercalisiyormu = False
             Return
         End If
-        Dim bdrm As String
         If mailon = "1" Then
             Try
 
                 If mailtip = "0" Then
-                    dizinfull = ""
-                    bdrm = ""
                     listem.Clear()
-                    dizinfull = malmail
                     ' Recipients are split on ";", trimmed, and blanks dropped: "a; ;b" gives two
                     ' addresses.
-                    Dim alicilar() As String = dizinfull.Split(";")
+                    Dim alicilar() As String = malmail.Split(";")
                     For Each alici As String In alicilar
                         If Trim(alici) = "" Then
                             Continue For
@@ -1846,11 +1823,8 @@ notlisted:
             Try
                 If mailtip = "1" Then
                     If degiskenler.hataolustubilgisi = 1 Then
-                        dizinfull = ""
-                        bdrm = ""
                         listem.Clear()
-                        dizinfull = malmail
-                        Dim alicilar() As String = dizinfull.Split(";")
+                        Dim alicilar() As String = malmail.Split(";")
                         For Each alici As String In alicilar
                             If Trim(alici) = "" Then
                                 Continue For
@@ -1881,11 +1855,8 @@ notlisted:
             Try
 
                 If rstmailtip = "0" Then
-                    dizinfull = ""
-                    bdrm = ""
                     listem.Clear()
-                    dizinfull = rstmalmail
-                    Dim alicilar() As String = dizinfull.Split(";")
+                    Dim alicilar() As String = rstmalmail.Split(";")
                     For Each alici As String In alicilar
                         If Trim(alici) = "" Then
                             Continue For
@@ -1914,11 +1885,8 @@ notlisted:
             Try
                 If rstmailtip = "1" Then
                     If degiskenler.hataolustubilgisi = 1 Then
-                        dizinfull = ""
-                        bdrm = ""
                         listem.Clear()
-                        dizinfull = rstmalmail
-                        Dim alicilar() As String = dizinfull.Split(";")
+                        Dim alicilar() As String = rstmalmail.Split(";")
                         For Each alici As String In alicilar
                             If Trim(alici) = "" Then
                                 Continue For
@@ -1952,7 +1920,6 @@ notlisted:
     ''' with the server FTP account. Each upload replaces the previous one.
     ''' </summary>
     Public Sub Logdosyagonder()
-        Dim localuygulamakonum As String = Application.StartupPath
         Ftp1.Close()
         Ftp1.ConnectMode = EnterpriseDT.Net.Ftp.FTPConnectMode.PASV
         Ftp1.TransferType = EnterpriseDT.Net.Ftp.FTPTransferType.BINARY
@@ -1976,7 +1943,7 @@ notlisted:
                 Catch ex As Exception
                     logyaz("Log Dosyası Gönderme Dizin Hatası: " & Err.Description)
                 End Try
-                Ftp1.UploadFile(localuygulamakonum & "\logservis.txt", degiskenler.rstftpaltkls & "\" & "YedeklemeLog" & "\" & degiskenler.programfirma & "\" & degiskenler.sqlprogramserino & ".txt", False)
+                Ftp1.UploadFile(Application.StartupPath & "\logservis.txt", degiskenler.rstftpaltkls & "\" & "YedeklemeLog" & "\" & degiskenler.programfirma & "\" & degiskenler.sqlprogramserino & ".txt", False)
                 Do While Ftp1.TransferCompleteMessages(0) = ""
                     System.Windows.Forms.Application.DoEvents()
                 Loop
