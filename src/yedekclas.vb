@@ -140,10 +140,9 @@ Public Class yedekclas
         ' The timer is switched off on entry so a long backup cannot overlap the next Elapsed
         ' event. Every exit path below switches it back on.
         MyTimer2.Enabled = False
-        ' Integer assignment drops the zero padding. At 14:05 the minute is 5 and the hour 14, so
-        ' the key below is "514".
-        lisansicindakika = Format(Now.Minute, "00")
-        lisansicinsaat = Format(Now.Hour, "00")
+        ' At 14:05 the minute is 5 and the hour 14, so the key below is "514".
+        lisansicindakika = Now.Minute
+        lisansicinsaat = Now.Hour
         ' The timer fires every 10 seconds, so up to six ticks fall in one minute. This key lets
         ' only the first tick of a minute start a run.
         If yedeklemeyaptisaatdakida = lisansicindakika & lisansicinsaat Then
@@ -1034,7 +1033,7 @@ notlisted:
                 ' Every .zip or .zipx in the folder with a parsable #date# counts, including
                 ' archives of other jobs that share the folder, pruned with this job's adet. Names
                 ' that do not parse are skipped by the empty Catch.
-                If fi.Extension.ToString = ".zip" Or fi.Extension.ToString = ".zipx" Then
+                If fi.Extension = ".zip" Or fi.Extension = ".zipx" Then
                     tarih = ""
                     ftarihnum = 0
 
@@ -1086,7 +1085,7 @@ notlisted:
                 Dim fi As IO.FileInfo
                 ' klasörde yedek dışında bir dosya varsa es geçer
                 For Each fi In aryFi
-                    If fi.Extension.ToString = ".zip" Or fi.Extension.ToString = ".zipx" Then
+                    If fi.Extension = ".zip" Or fi.Extension = ".zipx" Then
                         tarih = ""
                         ftarihnum = 0
 
@@ -1138,7 +1137,7 @@ notlisted:
                     Dim fi As IO.FileInfo
                     ' klasörde yedek dışında bir dosya varsa es geçer
                     For Each fi In aryFi
-                        If fi.Extension.ToString = ".zip" Or fi.Extension.ToString = ".zipx" Then
+                        If fi.Extension = ".zip" Or fi.Extension = ".zipx" Then
                             tarih = ""
                             ftarihnum = 0
 
@@ -1609,7 +1608,7 @@ notlisted:
                 onlinetext = ""
                 durumbool = False
                 onlinebool = False
-                dbname = datalist(a).ToString
+                dbname = datalist(a)
                 ' Empty names are skipped.
                 If dbname <> "" Then
                     If tip = 0 Then
