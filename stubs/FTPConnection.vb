@@ -65,7 +65,7 @@ Namespace EnterpriseDT.Net.Ftp
 
         ''' <summary>The entries of the current server directory.</summary>
         Public Function GetFileInfos() As FTPFile()
-            Return istemci.GetListing().Select(Function(ogeler) New FTPFile With {.Name = ogeler.Name}).ToArray()
+            Return istemci.GetListing().Select(Function(oge) New FTPFile With {.Name = oge.Name}).ToArray()
         End Function
 
         Public Sub DeleteFile(ByVal dosya As String)

@@ -9,7 +9,8 @@ Module SqlServer
     Private ReadOnly durumlar As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>Collation sent with each text column: SQL_Latin1_General_CP1_CI_AS.</summary>
     Private ReadOnly harmanlama() As Byte = {&H9, &H4, &HD0, &H0, &H34}
-    Private Const adcalisma As String = "(?:\[((?:[^\]]|\]\])+)\])"
+    ''' <summary>A database name in brackets, with "]" doubled inside; group 1 is the name.</summary>
+    Private Const koseliad As String = "(?:\[((?:[^\]]|\]\])+)\])"
 
     Sub Main(ByVal args() As String)
         kullanici = args(1)
@@ -209,7 +210,7 @@ Module SqlServer
                 Return Sonuc({"name", "durum"}, Nothing, rpc)
             End SyncLock
         End If
-        m = Regex.Match(komut, "^\s*ALTER\s+DATABASE\s+" & adcalisma & "\s+SET\s+(OFFLINE|ONLINE)\s+WITH\s+ROLLBACK\s+IMMEDIATE\s*$", RegexOptions.IgnoreCase)
+        m = Regex.Match(komut, "^\s*ALTER\s+DATABASE\s+" & koseliad & "\s+SET\s+(OFFLINE|ONLINE)\s+WITH\s+ROLLBACK\s+IMMEDIATE\s*$", RegexOptions.IgnoreCase)
         If m.Success Then
             Dim ad As String = m.Groups(1).Value.Replace("]]", "]")
             SyncLock durumlar
@@ -218,7 +219,7 @@ Module SqlServer
             End SyncLock
             Return Bitir(If(rpc, &HFE, &HFD), 0, 0)
         End If
-        m = Regex.Match(komut, "^\s*BACKUP\s+DATABASE\s+" & adcalisma & "\s+TO\s+DISK\s*=\s*(@\w+)\s+WITH\s+STATS\s*$", RegexOptions.IgnoreCase)
+        m = Regex.Match(komut, "^\s*BACKUP\s+DATABASE\s+" & koseliad & "\s+TO\s+DISK\s*=\s*(@\w+)\s+WITH\s+STATS\s*$", RegexOptions.IgnoreCase)
         If m.Success Then
             Dim ad As String = m.Groups(1).Value.Replace("]]", "]")
             Dim hedef As String = Nothing
